@@ -369,7 +369,7 @@ Public Class clsUtils
 	End Sub
 
 	Public Shared Function Encrypt(ByVal strPlaintext As String, ByVal strEncKey As String, ByVal strEncVect As String) As String
-		Dim strTimerCode As String = Format(Timer, "000000")
+		Dim strTimerCode As String = Format(DateAndTime.Timer, "000000")
 		Dim cCrypto As New clsCrypto
 		cCrypto.DESEncryptSetKey(strEncKey, strEncVect)
 		Return cCrypto.DESEncryptToText64(strTimerCode & strPlaintext)
