@@ -57,7 +57,7 @@ Public Class clsProductKey
             If bUserRegistryBased Then
                 strKeyinreg = regc.SettingLoad("RegKey", "", clsRegControl.ForceMainKey.HKEY_CURRENT_USER)
             Else
-                strKeyinreg = regc.SettingLoad("RegKey", "", clsRegControl.ForceMainKey.HKEY_CURRENT_USER)
+                strKeyinreg = regc.SettingLoad("RegKey", "", clsRegControl.ForceMainKey.HKEY_LOCAL_MACHINE)
             End If
 
             If strKeyinreg = "" Then
