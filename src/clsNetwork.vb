@@ -168,7 +168,7 @@ Public Class clsNetwork
             ' Parse data received in bufPtr. bufPtr points to an array   
             ' of structures of SHARE_INFO_1   
             For dwTotalCount = 0 To dwEntriesread - 1
-                bufPtr = New IntPtr(pBuf.ToInt32 + (iRet * dwTotalCount))
+                bufPtr = New IntPtr(pBuf.ToInt64 + (iRet * dwTotalCount))
                 shi1 = DirectCast(PtrToStructure(bufPtr, GetType(SHARE_INFO_1)), SHARE_INFO_1)
 
                 shi1_text_netname = PtrToStringUni(shi1.shi1_netname)
