@@ -227,9 +227,9 @@ Public Class clsAD
             For Each strProperty In prpHolder.Properties.PropertyNames
                 Try
                     strValue = ""
+                    bIncludeProperty = False
                     strType = prpHolder.Properties(strProperty).Value.GetType().ToString()
 
-                    bIncludeProperty = False
 
                     Select Case strType
                         Case "System.String"
