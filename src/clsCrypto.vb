@@ -242,10 +242,10 @@ Public Class clsCrypto
             pnt += 3
         Next
 
-        ctr = strBuffer.Length - 1
-        Do While strBuffer(ctr) = 0
-            ctr -= 1
-        Loop
+        ' Each "=" of padding at the end stands for a decoded byte that is not data.
+        ctr = pnt - 1
+        If byteStream(iTotBytes3 - 1) = 61 Then ctr -= 1
+        If byteStream(iTotBytes3 - 2) = 61 Then ctr -= 1
         ReDim Preserve strBuffer(ctr)
         Return strBuffer
 
@@ -347,6 +347,8 @@ Public Class clsCrypto
     End Function
     Public Function DESDecryptFromText64(ByVal strText As String) As String
         If strText = "" Then Return ""
+
+        strText = Replace(strText, vbCrLf, "")
 
         ' Convert from string to bytes
         Dim UtfEnc As UTF8Encoding = New UTF8Encoding()
