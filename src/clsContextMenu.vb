@@ -20,7 +20,7 @@ Public Class clsContextMenu
         regKey = Microsoft.Win32.Registry.ClassesRoot
         ' The key name drops "&", so "E&xplore From Here..." is looked up as "Explore From
         ' Here...". This matches the name that AddFolderShell creates.
-        Return regKey.OpenSubKey("Folder\\shell\\" & strShowAs.Replace("&", "")) IsNot Nothing
+        Return regKey.OpenSubKey("Folder\shell\" & strShowAs.Replace("&", "")) IsNot Nothing
     End Function
     '----------------------------------------------
     ' Remove "Explore From Here" menu option
@@ -36,7 +36,7 @@ Public Class clsContextMenu
         If (strShowAs <> "") Then
             ' DeleteSubKeyTree throws if the key does not exist. Callers can use CheckFolderShell
             ' first.
-            regRoot.DeleteSubKeyTree("Folder\\shell\\" & strShowAs.Replace("&", ""))
+            regRoot.DeleteSubKeyTree("Folder\shell\" & strShowAs.Replace("&", ""))
         End If
     End Sub
     '----------------------------------------------
@@ -50,7 +50,7 @@ Public Class clsContextMenu
 
         regKey = Microsoft.Win32.Registry.ClassesRoot
         ' Writing under ClassesRoot normally needs administrator rights; without them this throws.
-        regKey = regKey.CreateSubKey("Folder\\shell\\" & strShowAs.Replace("&", ""))
+        regKey = regKey.CreateSubKey("Folder\shell\" & strShowAs.Replace("&", ""))
         If regKey IsNot Nothing Then
             ' The default value is the menu text, with "&" kept so the access key works.
             regKey.SetValue("", strShowAs)
