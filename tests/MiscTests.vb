@@ -43,6 +43,19 @@ Public Class MiscTests
     Public Sub DatabaseHelpers()
         Assert.Equal("Server=srv;Database=sales;User ID=me;Password=pw;Trusted_Connection=True;", clsDB.SQLConnectionString("srv", "sales", "me", "pw", True))
         Assert.Null(clsDB.ExcelImport("/no/such/book.xls"))
+        ' Declining to overwrite an existing book ends the export before any connection.
+        Dim strBook As String = Path.GetTempFileName
+        Dim strAsked As String = ""
+        WhileShown(Of Boolean)(Sub(frm)
+                                   strAsked = frm.Text
+                                   Click(frm, "No")
+                               End Sub, Function()
+                                            clsDB.ExcelExport(strBook, New DataTable("Sheet1"))
+                                            Return True
+                                        End Function)
+        Assert.Equal("Overwrite?", strAsked)
+        Assert.True(File.Exists(strBook))
+        File.Delete(strBook)
     End Sub
 
 End Class
