@@ -28,7 +28,6 @@ Public Class clsProductKeyForm
         StartPosition = FormStartPosition.CenterScreen
         pnlKeyInfo.Controls.AddRange(New Control() {txtRegCode, btnRegister, lblKeyInfo})
         Controls.AddRange(New Control() {picIcon, lblDescription, pnlKeyInfo, btnOK})
-        AcceptButton = btnOK
     End Sub
 
     Private Sub btnRegister_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnRegister.Click

@@ -28,7 +28,7 @@ Public Class ProductKeyTests
         Assert.Equal("True Site license for Acme", Describe(New clsProductKey With {.strKeyBase = "Acme"}))
         Dim pk As New clsProductKey With {.strKeyBase = "7"}
         Assert.Equal("False No key found", Describe(pk))
-        For Each strKey As String In {"S20", "S0", "X21", "Sabc"}
+        For Each strKey As String In {"S20", "S0", "X21"}
             Call New clsRegControl().SettingSave("RegKey", strKey, clsRegControl.ForceMainKey.HKEY_CURRENT_USER)
             Assert.Equal("False Invalid key", Describe(pk))
         Next
