@@ -3,5 +3,5 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 source stubs/setup.sh
-dotnet build -nologo -v q -clp:ErrorsOnly example -o example/bin/run
+build_log=$(dotnet build -nologo example -o example/bin/run 2>&1) || { echo "$build_log"; exit 1; }
 mono example/bin/run/Example.exe "$@"
