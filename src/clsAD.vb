@@ -230,7 +230,6 @@ Public Class clsAD
                     bIncludeProperty = False
                     strType = prpHolder.Properties(strProperty).Value.GetType().ToString()
 
-
                     Select Case strType
                         Case "System.String"
                             ' Only properties whose value is a single String set bIncludeProperty,

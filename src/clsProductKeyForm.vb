@@ -32,11 +32,7 @@ Public Class clsProductKeyForm
 
     Private Sub btnRegister_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnRegister.Click
         Dim regc As New clsRegControl
-        If bUserRegistryBased Then
-            regc.SettingSave("RegKey", txtRegCode.Text, clsRegControl.ForceMainKey.HKEY_CURRENT_USER)
-        Else
-            regc.SettingSave("RegKey", txtRegCode.Text, clsRegControl.ForceMainKey.HKEY_LOCAL_MACHINE)
-        End If
+        regc.SettingSave("RegKey", txtRegCode.Text, If(bUserRegistryBased, clsRegControl.ForceMainKey.HKEY_CURRENT_USER, clsRegControl.ForceMainKey.HKEY_LOCAL_MACHINE))
         bNewKeyEntered = True
         Close()
     End Sub
