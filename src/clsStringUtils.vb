@@ -170,7 +170,9 @@ Public Class clsStringUtils
         If bSearchFromEnd Then
             intPos = strSource.Length
         Else
-            intPos = 0
+            ' The first occurrence may be at index 0, so it is found here and counts as one.
+            intPos = strSource.IndexOf(strChopBefore)
+            intInstance -= 1
         End If
 
         ' Each pass moves on to the next occurrence, so intInstance picks the nth: "a.b.c" split
@@ -179,7 +181,8 @@ Public Class clsStringUtils
         While intInstance > 0 And intPos <> -1
 
             If bSearchFromEnd Then
-                intPos = strSource.LastIndexOf(strChopBefore, intPos - 1)
+                ' Nothing lies before index 0, where LastIndexOf would throw.
+                intPos = If(intPos = 0, -1, strSource.LastIndexOf(strChopBefore, intPos - 1))
             Else
                 intPos = strSource.IndexOf(strChopBefore, intPos + 1)
             End If
@@ -252,6 +255,8 @@ Public Class clsStringUtils
             strEnvName = SplitAtString(strEdit, "%", False, False)
             ' No % left means no name follows, and the exit below returns the text as it stands.
             bDone = (strEnvName = "")
+            ' A % with no closing one is plain text, as in "100% sure", and ends expansion.
+            If strEnvName.IndexOf("%") = -1 Then Exit Do
 
             strAfter = SplitAtString(strEnvName, "%", False, False)
             strEnvName = SplitAtString(strEnvName, "%", True, False)
@@ -453,9 +458,11 @@ Public Class clsStringUtils
                 strEdit = strEdit.Replace("&quot;", Chr(34))
                 strEdit = strEdit.Replace("&apos;", "'")
 
-                strEdit = strEdit.Replace("&amp;", "&")
+                ' & is restored last; done first, the text "&lt;", sent as "&amp;lt;", would come
+                ' back as "<".
                 strEdit = strEdit.Replace("&lt;", "<")
                 strEdit = strEdit.Replace("&gt;", ">")
+                strEdit = strEdit.Replace("&amp;", "&")
 
             End If
 

@@ -27,6 +27,8 @@ Public Class StringUtilsTests
         Assert.Equal("a.b", clsStringUtils.StringBefore("a.b.c", ".", False, 2))
         Assert.Equal("a.b", clsStringUtils.StringBefore("a.b.c", ".", True))
         Assert.Equal("a.b.c", clsStringUtils.StringBefore("a.b.c", ".", False, 3))
+        Assert.Equal("", clsStringUtils.StringBefore(".a.b", "."))
+        Assert.Equal(".a", clsStringUtils.StringBefore(".a", ".", True, 2))
         Assert.Equal("key", clsStringUtils.SplitAtString("key=value", "="))
         Assert.Equal("value", clsStringUtils.SplitAtString("key=value", "="c, False))
         Assert.Equal("c", clsStringUtils.SplitAtString("a=>b=>c", "=>", False, True))
@@ -50,6 +52,7 @@ Public Class StringUtilsTests
         Assert.Equal("x/y!", clsStringUtils.ExpandEnvVars("%RALVOVEX_A%/%RALVOVEX_B%!"))
         Assert.Equal("[]", clsStringUtils.ExpandEnvVars("[%RALVOVEX_UNSET%]"))
         Assert.Equal("100%", clsStringUtils.ExpandEnvVars("100%"))
+        Assert.Equal("x: 100% sure", clsStringUtils.ExpandEnvVars("%RALVOVEX_A%: 100% sure"))
         Assert.Equal("%%x%RALVOVEX_A%", clsStringUtils.ExpandEnvVars("%%x%RALVOVEX_A%"))
     End Sub
 
@@ -61,6 +64,7 @@ Public Class StringUtilsTests
         Dim strHtml As String = "a&lt;b &amp; &quot;c&quot; &apos;d&apos;<br>e&gt;"
         Assert.Equal(strHtml, clsStringUtils.HTMLtoText(strText))
         Assert.Equal(strText, clsStringUtils.HTMLtoText(strHtml, False))
+        Assert.Equal("&lt;", clsStringUtils.HTMLtoText(clsStringUtils.HTMLtoText("&lt;"), False))
         Assert.Equal("<b><br>x<br>", clsStringUtils.HTMLtoText("<b>" & vbLf & "x" & vbCr, True, True))
         Assert.Equal("&lt;" & vbCrLf, clsStringUtils.HTMLtoText("&lt;<br>", False, True))
     End Sub
