@@ -84,7 +84,7 @@ Public Class clsCrypto
             strBuffer(pntBuf + 3) = 61   '(=)
         End If
         '---writes the output file
-        s = File.Open(ToFile, FileMode.OpenOrCreate, FileAccess.Write)
+        s = File.Open(ToFile, FileMode.Create, FileAccess.Write)
         Dim s2 As New BinaryWriter(s)
         s2.Write(strBuffer)
         s2.Close()
@@ -129,7 +129,7 @@ Public Class clsCrypto
             ReDim Preserve strBuffer(UBound(strBuffer) - 1)
         End If
 
-        s = File.Open(ToFile, FileMode.OpenOrCreate, FileAccess.Write)
+        s = File.Open(ToFile, FileMode.Create, FileAccess.Write)
         Dim s2 As New BinaryWriter(s)
         s2.Write(strBuffer)
         s2.Close()

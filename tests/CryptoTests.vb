@@ -11,6 +11,9 @@ Public Class CryptoTests
         Dim strDir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath, Guid.NewGuid.ToString)).FullName
         Dim bytes() As Byte = Data(200)
         File.WriteAllBytes(Path.Combine(strDir, "in"), bytes)
+        ' Output files left longer by an earlier run are replaced whole.
+        File.WriteAllBytes(Path.Combine(strDir, "b64"), Data(400))
+        File.WriteAllBytes(Path.Combine(strDir, "out"), Data(400))
         Dim cCrypto As New clsCrypto
         cCrypto.B64EncodeFile(Path.Combine(strDir, "in"), Path.Combine(strDir, "b64"))
         Assert.Equal(Convert.ToBase64String(bytes, Base64FormattingOptions.InsertLineBreaks), File.ReadAllText(Path.Combine(strDir, "b64")))
