@@ -30,6 +30,7 @@ Public Class clsAD
             SRPropertyList(srcResult)
         Next srcResult
 
+        srcResults.Dispose()
         dseRoot.Dispose()
 
         Return bResult
@@ -76,7 +77,7 @@ Public Class clsAD
         Dim srFound As System.DirectoryServices.SearchResult
         Dim objResult As System.DirectoryServices.DirectoryEntry
 
-        deRoot = ADDomainRoot("", strUsername, strPassword, adContext)
+        deRoot = ADDomainRoot(strDomain, strUsername, strPassword, adContext)
         dsSearcher = New System.DirectoryServices.DirectorySearcher(deRoot, strSearch)
 
         srFound = dsSearcher.FindOne()
@@ -333,6 +334,8 @@ Public Class clsAD
 
         Next
 
+        srcResults.Dispose()
+        dssSearch.Dispose()
         deRoot.Dispose()
 
         Return dtFill
@@ -418,6 +421,7 @@ Public Class clsAD
         Catch Ex1 As Exception
             strError = "Couldn't connect Directory Services using " & strConnect & _
                         Environment.NewLine & Ex1.ToString
+            rootConnect.Dispose()
             Throw New Exception(Environment.NewLine & strError)
         End Try
 

@@ -38,6 +38,8 @@ Public Class ADTests
         Assert.Equal("555-0101|555-0102", clsAD.ADPropertyGet(deAlice, "telephoneNumber", "|"))
         Assert.Equal("", clsAD.ADPropertyGet(deAlice, "description"))
         Assert.Null(clsAD.ADEntryGet("(mail=nobody@ralvovex.test)"))
+        Assert.Equal("Alice Smith", clsAD.ADPropertyGet(clsAD.ADEntryGet("(mail=alice@ralvovex.test)", "dc=ralvovex,dc=test"), "cn"))
+        Assert.Throws(Of Exception)(Function() clsAD.ADEntryGet("(mail=alice@ralvovex.test)", "dc=nowhere,dc=test"))
         Dim dt As DataTable = clsAD.ADPropertyList(deAlice)
         Assert.Equal("cn=Alice Smith,mail=alice@ralvovex.test,objectCategory=Person,objectClass=user,sAMAccountName=asmith,sn=Smith", Accounts(dt), ignoreCase:=True)
         Assert.Equal(0, clsAD.ADPropertyList(Nothing).Rows.Count)
