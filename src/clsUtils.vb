@@ -41,7 +41,9 @@ Public Class clsUtils
 	Public Shared Function PrevInstance(Optional ByVal bActivateIt As Boolean = False) As Boolean
 		If Process.GetProcessesByName(Process.GetCurrentProcess.ProcessName).Length > 1 Then
 			If bActivateIt Then
-				AppActivate(Process.GetProcessesByName(Process.GetCurrentProcess.ProcessName)(0).Id)
+				For Each procOther As Process In Process.GetProcessesByName(Process.GetCurrentProcess.ProcessName)
+					If procOther.Id <> Process.GetCurrentProcess.Id Then AppActivate(procOther.Id) : Exit For
+				Next
 			End If
 			Return True
 		Else
@@ -194,7 +196,7 @@ Public Class clsUtils
 
 #Region "Disk Volume"
 
-	Private Declare Function GetDiskFreeSpaceEx Lib "kernel32" Alias "GetDiskFreeSpaceExA" (ByVal lpDirectoryName As String, ByRef lpFreeBytesAvailableToCaller As Long, ByRef lpTotalNumberOfBytes As Long, ByRef lpTotalNumberOfFreeBytes As Long) As Long
+	Private Declare Function GetDiskFreeSpaceEx Lib "kernel32" Alias "GetDiskFreeSpaceExA" (ByVal lpDirectoryName As String, ByRef lpFreeBytesAvailableToCaller As Long, ByRef lpTotalNumberOfBytes As Long, ByRef lpTotalNumberOfFreeBytes As Long) As Integer
 
 	Public Shared Function GetSpaceFree(ByVal strPath As String) As Long
 		Dim lngFreeSpace As Long
@@ -398,6 +400,7 @@ Public Class clsUtils
 		frmMsg.ShowDialog()
 		If frmMsg.bResult Then TimedMessage = DialogResult.OK
 		frmMsg.Close()
+		frmMsg.Dispose()
 	End Function
 
 #End Region

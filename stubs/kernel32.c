@@ -4,7 +4,7 @@
 #include <stdint.h>
 #include <sys/statvfs.h>
 
-int64_t GetDiskFreeSpaceExA(const char *path, int64_t *freeToCaller, int64_t *total, int64_t *totalFree)
+int GetDiskFreeSpaceExA(const char *path, int64_t *freeToCaller, int64_t *total, int64_t *totalFree)
 {
     struct statvfs st;
     if (path == NULL || statvfs(path, &st) != 0)

@@ -25,6 +25,7 @@ Public Class UtilsTests
         Assert.False(clsUtils.PrevInstance())
         Using proc As Process = StartNamed(Process.GetCurrentProcess.ProcessName)
             Assert.True(clsUtils.PrevInstance())
+            Assert.True(clsUtils.PrevInstance(True))
             proc.Kill()
         End Using
     End Sub
