@@ -54,8 +54,10 @@ Public Class clsContextMenu
         If regKey IsNot Nothing Then
             ' The default value is the menu text, with "&" kept so the access key works.
             regKey.SetValue("", strShowAs)
-            regKey = regKey.CreateSubKey("Command")
-            regKey.SetValue("", strCommand)
+            Using regCommand As Microsoft.Win32.RegistryKey = regKey.CreateSubKey("Command")
+                regCommand.SetValue("", strCommand)
+            End Using
+            regKey.Close()
         End If
     End Sub
 

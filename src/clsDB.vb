@@ -172,10 +172,12 @@ Public Class clsDB
         Dim dtResult As New DataTable
 
         ' load the table
-        daResults.Fill(dtResult)
-
-        ' close up shop
-        oCon.Close()
+        Try
+            daResults.Fill(dtResult)
+        Finally
+            ' close up shop
+            oCon.Close()
+        End Try
 
         ' return the tbale
         Return dtResult

@@ -30,7 +30,7 @@ Public Class clsFileSize
             iReturn = CDbl(strPart(0))
         End If
 
-        If strPart.Length > 1 Then
+        If IsNumeric(strPart(0)) And strPart.Length > 1 Then
             If InStr(strPart(1), ONE_BYTE_S, CompareMethod.Text) > 0 Then
                 iReturn *= CDbl(1)
             ElseIf InStr(strPart(1), ONE_KB_S, CompareMethod.Text) > 0 Then

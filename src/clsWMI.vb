@@ -25,11 +25,14 @@ Public Class clsWMI
 		End If
 		'create WMI query to pick machine properties, and extract val from it
 		WMIGetProperty = Nothing
-		For Each objItem In oSearcher.Get
+		Dim colItems As ManagementObjectCollection = oSearcher.Get
+		For Each objItem In colItems
 			For Each objVal In objItem.Properties
 				WMIGetProperty = objVal.Value
 			Next
 		Next
+		colItems.Dispose()
+		oSearcher.Dispose()
 	End Function
 
 	Private Shared Function WMIPropDbl(ByVal strClass As String, ByVal strProperty As String, Optional ByVal strDisk As String = "C:", Optional ByVal strServer As String = ".") As Double
@@ -41,7 +44,7 @@ Public Class clsWMI
 	Public Shared Function DiskFree(Optional ByVal strDisk As String = "C:", Optional ByVal strServer As String = ".") As Double
 		'typically pass in C: into strDisk
 		Try
-			Return GetObject("winmgmts:root\cimv2").get("win32_logicaldisk=" & "'" & strDisk & "'").freespace
+			Return GetObject("winmgmts:\\" & strServer & "\root\cimv2").get("win32_logicaldisk=" & "'" & strDisk & "'").freespace
 		Catch ex As Exception
 			Return 0
 		End Try
@@ -49,7 +52,7 @@ Public Class clsWMI
 	Public Shared Function DiskSize(Optional ByVal strDisk As String = "C:", Optional ByVal strServer As String = ".") As Double
 		'eg if strDisk is a floppy drive with no disk, return 0
 		Try
-			Return GetObject("winmgmts:root\cimv2").get("win32_logicaldisk=" & "'" & strDisk & "'").size
+			Return GetObject("winmgmts:\\" & strServer & "\root\cimv2").get("win32_logicaldisk=" & "'" & strDisk & "'").size
 		Catch ex As Exception
 			Return 0
 		End Try
