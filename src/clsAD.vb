@@ -1,5 +1,3 @@
-Imports System.Management
-
 Public Class clsAD
 
     Private Shared Function Connect(ByVal strDomain As String) As Boolean
@@ -41,13 +39,13 @@ Public Class clsAD
 
         Dim strType As String = ""
         Dim strValueType As String
-        Dim enum1 As System.Collections.IDictionaryEnumerator = dsSearchResult.Properties.GetEnumerator()
+        Dim enumProperties As System.Collections.IDictionaryEnumerator = dsSearchResult.Properties.GetEnumerator()
         Dim dict As DictionaryEntry
         Dim DictValues As IEnumerator
         Dim value As Object
 
-        While enum1.MoveNext()
-            dict = CType(enum1.Current, DictionaryEntry)
+        While enumProperties.MoveNext()
+            dict = CType(enumProperties.Current, DictionaryEntry)
 
             strValueType = ""
 
@@ -57,11 +55,7 @@ Public Class clsAD
                 value = DictValues.Current
                 strType = value.GetType().ToString()
 
-                If strType = "System.String" Then
-                    strValueType = strValueType & ("," & value)
-                Else
-                    strValueType = strValueType & ("," & value)
-                End If
+                strValueType = strValueType & ("," & value)
             End While
 
             strValueType = strValueType.Trim(",") & " (" & strType & ")"
@@ -95,11 +89,10 @@ Public Class clsAD
 
     Public Shared Function ADUserGet(ByVal strAccount As String, Optional ByVal bExact As Boolean = False) As System.DirectoryServices.DirectoryEntry
 
-        Dim deRoot As New System.DirectoryServices.DirectoryEntry
+        Dim deRoot As System.DirectoryServices.DirectoryEntry
         Dim strFilter As String
         Dim strAttributes() As String
         Dim dssSearch As System.DirectoryServices.DirectorySearcher
-        Dim srcResults As System.DirectoryServices.SearchResultCollection
         Dim deResult As System.DirectoryServices.DirectoryEntry = Nothing
         Dim srcResult As System.DirectoryServices.SearchResult
 
@@ -160,7 +153,7 @@ Public Class clsAD
         Dim strType As String
         Dim strValue As String = ""
         Dim strValue1 As String = ""
-        Dim enum1 As System.Collections.IEnumerator
+        Dim enumValues As System.Collections.IEnumerator
 
         If deEntry.Properties(strProperty).Value Is Nothing Then
             strType = "Nothing"
@@ -182,9 +175,9 @@ Public Class clsAD
             ' ";a;b", and TrimStart makes this "a;b". TrimStart uses only the first character of
             ' strDelim.
             Case "System.Object[]"
-                enum1 = CType(deEntry.Properties(strProperty).Value, IEnumerable).GetEnumerator
-                While enum1.MoveNext()
-                    strValue1 = enum1.Current
+                enumValues = CType(deEntry.Properties(strProperty).Value, IEnumerable).GetEnumerator
+                While enumValues.MoveNext()
+                    strValue1 = enumValues.Current
                     strValue = strValue & strDelim & strValue1
                 End While
                 strValue = strValue.TrimStart(CChar(strDelim))
@@ -259,8 +252,6 @@ Public Class clsAD
                     End Select
 
                     strValue = strValue.Trim(",")
-
-                    strType = strValue.Trim(",") & " (" & strType & ")"
 
                 Catch Ex
                 End Try
@@ -376,7 +367,6 @@ Public Class clsAD
         Dim rootConnect As System.DirectoryServices.DirectoryEntry
         Dim rootDSE As System.DirectoryServices.DirectoryEntry
         Dim strConnect As String
-        Dim dseRoot As System.DirectoryServices.DirectoryEntry
         Dim iValue As Integer
         Dim strError As String
 
