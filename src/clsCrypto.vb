@@ -2,8 +2,6 @@ Imports System
 Imports System.IO
 Imports System.Text
 Imports System.Security.Cryptography
-Imports System.Net.Mail
-Imports System.Management
 Public Class clsCrypto
 
     Dim DESKey As Byte() = {1, 2, 3, 4, 5, 6, 7, 8, 9, 10, 11, 12, 13, 14, 15, 16, 17, 18, 19, 20, 21, 22, 23, 24}

@@ -1,5 +1,4 @@
 Imports System.Data
-Imports System.Data.SqlClient
 Imports System.Windows.Forms
 Public Class clsDB
 

@@ -1,5 +1,4 @@
 Imports Microsoft.VisualBasic
-Imports System.Math
 Public Class clsFileSize
 
     Private Const ONE_KB As Double = 1024

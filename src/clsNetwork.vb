@@ -1,12 +1,9 @@
 Option Explicit
 
-Imports System.Data.SqlClient
 Imports System.Runtime.InteropServices
 Imports System
 Imports System.Security.Principal
 Imports System.Runtime.InteropServices.Marshal
-Imports System.IntPtr
-Imports System.Net.Sockets
 
 ''' <summary>
 ''' Wraps Win32 calls that sign in as another user for impersonation and list the shares of a

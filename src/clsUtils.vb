@@ -1,8 +1,5 @@
 Imports System.IO
-Imports System.Management
 Imports System.Text
-Imports System.DirectoryServices
-Imports System.Security.Cryptography
 Imports Microsoft.Win32
 
 Public Class clsUtils

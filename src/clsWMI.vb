@@ -1,7 +1,4 @@
 Imports System.Management
-Imports System.DirectoryServices
-Imports System.Security.Cryptography
-Imports Microsoft.Win32
 
 Public Class clsWMI
 
