@@ -5,10 +5,10 @@ Public Class clsFileSize
     Private Const ONE_MB As Double = 1024 * 1024
     Private Const ONE_GB As Double = 1024 * 1024 * 1024
     Private Const ONE_TB As Double = 1024 * 1024 * 1024 * CDbl(1024)
-    Private Const ONE_PB As Double = ONE_TB * CDbl(1024)
-    Private Const ONE_EB As Double = ONE_PB * CDbl(1024)
-    Private Const ONE_ZB As Double = ONE_EB * CDbl(1024)
-    Private Const ONE_YB As Double = ONE_ZB * CDbl(1024)
+    Private Const ONE_PB As Double = ONE_TB * 1024
+    Private Const ONE_EB As Double = ONE_PB * 1024
+    Private Const ONE_ZB As Double = ONE_EB * 1024
+    Private Const ONE_YB As Double = ONE_ZB * 1024
     Private Const ONE_BYTE_S As String = "bytes"
     Private Const ONE_KB_S As String = "KB"
     Private Const ONE_MB_S As String = "MB"
@@ -31,7 +31,7 @@ Public Class clsFileSize
 
         If IsNumeric(strPart(0)) And strPart.Length > 1 Then
             If InStr(strPart(1), ONE_BYTE_S, CompareMethod.Text) > 0 Then
-                iReturn *= CDbl(1)
+                iReturn *= 1
             ElseIf InStr(strPart(1), ONE_KB_S, CompareMethod.Text) > 0 Then
                 iReturn *= ONE_KB
             ElseIf InStr(strPart(1), ONE_MB_S, CompareMethod.Text) > 0 Then

@@ -13,7 +13,7 @@ Public Class clsUtils
 	End Sub
 
 	Public Shared Function TimeLeftString(ByVal lngValue As Long, ByVal lngMax As Long, ByVal dtStart As Date) As String
-		Return clsStringUtils.TimeSpanString(TimeSpan.FromSeconds(CDbl(TimeLeftSecs(lngValue, lngMax, dtStart))))
+		Return clsStringUtils.TimeSpanString(TimeSpan.FromSeconds(TimeLeftSecs(lngValue, lngMax, dtStart)))
 	End Function
 	Public Shared Function TimeLeftSecs(ByVal lngValue As Long, ByVal lngMax As Long, ByVal dtStart As Date) As Long
 		Dim dtime As Long
@@ -361,8 +361,8 @@ Public Class clsUtils
 
 	Public Shared Sub FormToBottomRight(ByVal frmThis As Form)
 		Dim rctWorkingArea As Rectangle = SystemInformation.WorkingArea
-		Dim intLeft As Integer = CType(rctWorkingArea.Left + rctWorkingArea.Width - frmThis.Width, Integer)
-		Dim intTop As Integer = CType(rctWorkingArea.Top + rctWorkingArea.Height - frmThis.Height, Integer)
+		Dim intLeft As Integer = rctWorkingArea.Left + rctWorkingArea.Width - frmThis.Width
+		Dim intTop As Integer = rctWorkingArea.Top + rctWorkingArea.Height - frmThis.Height
 		'frmthis anchored to bottom right of screen
 		frmThis.Location = New Point(intLeft, intTop)
 	End Sub
