@@ -129,8 +129,8 @@ Public Class clsNetwork
     ''' </summary>
     Public Shared Function sGet_Shares(ByVal server As String) As String()
 
-        Dim iRet As Integer
-        Dim dwEntriesread, dwTotalentries, dwResumehandle, dwTotalCount As Integer
+        Dim iEntrySize As Integer
+        Dim dwEntriesread, dwTotalentries, dwResumehandle, dwIndex As Integer
         Dim bufPtr As IntPtr
         Dim pBuf As IntPtr
         Dim pServer As IntPtr
@@ -159,20 +159,20 @@ Public Class clsNetwork
         If lRet = NERR_SUCCESS And Not lRet = ERROR_MORE_DATA Then
             ' The entries are contiguous, so entry i starts at pBuf + i * SizeOf(SHARE_INFO_1).
             ' With 4-byte pointers the structure is 12 bytes, so entry 2 starts at offset 24.
-            iRet = SizeOf(shi1)
+            iEntrySize = SizeOf(shi1)
             ReDim sRet(0 To dwEntriesread - 1)
 
             ' Parse data received in bufPtr. bufPtr points to an array   
             ' of structures of SHARE_INFO_1   
-            For dwTotalCount = 0 To dwEntriesread - 1
-                bufPtr = New IntPtr(pBuf.ToInt64 + (iRet * dwTotalCount))
+            For dwIndex = 0 To dwEntriesread - 1
+                bufPtr = New IntPtr(pBuf.ToInt64 + (iEntrySize * dwIndex))
                 shi1 = DirectCast(PtrToStructure(bufPtr, GetType(SHARE_INFO_1)), SHARE_INFO_1)
 
                 shi1_text_netname = PtrToStringUni(shi1.shi1_netname)
                 shi1_type = GetConnectionType(shi1.shi1_type.ToInt32())
                 shi1_text_remark = PtrToStringUni(shi1.shi1_remark)
 
-                sRet(dwTotalCount) = "Share Name: " & shi1_text_netname & " Type: " & shi1_type & " Remark: " & shi1_text_remark
+                sRet(dwIndex) = "Share Name: " & shi1_text_netname & " Type: " & shi1_type & " Remark: " & shi1_text_remark
             Next
         End If
         ' Free the allocated memory.
