@@ -1,8 +1,8 @@
-''' <summary>
-''' Default menu text. The "&amp;" marks the access key, so the menu shows X underlined. It is
-''' stripped from the registry key name but kept in the displayed text.
-''' </summary>
 Public Class clsContextMenu
+    ''' <summary>
+    ''' Default menu text. The "&amp;" marks the access key, so the menu shows X underlined. It is
+    ''' stripped from the registry key name but kept in the displayed text.
+    ''' </summary>
     Public Shared strDefaultShowAs As String = "E&xplore From Here..."
     ''' <summary>
     ''' The shell runs this command when the entry is chosen; %i passes the clicked folder's item ID
