@@ -3,4 +3,6 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 source stubs/setup.sh
-xvfb-run -a dotnet test tests
+# The tests run in the test host's own AppDomain: unloading a second one aborts the threads that
+# Mono's directory client leaves reading, and Mono now and then crashes or hangs on that.
+xvfb-run -a dotnet test tests -- RunConfiguration.DisableAppDomain=true
