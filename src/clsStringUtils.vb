@@ -236,7 +236,6 @@ Public Class clsStringUtils
     ''' <returns></returns>
     ''' <remarks>Examples, %HOMEPATH%, %1%, %username%, etc</remarks>
     Public Shared Function ExpandEnvVars(ByVal strThis As String) As String
-        Dim bDone As Boolean = False
         Dim strBefore As String
         Dim strAfter As String
         Dim strEnvName As String
@@ -249,13 +248,12 @@ Public Class clsStringUtils
         ' Each pass replaces the first %name% pair and then rescans the edited string from the
         ' start, so "%A%\%B%" takes two passes plus one that finds no pair. Environ gives an empty
         ' string for an undefined name, so unknown variables are removed, not kept.
-        Do Until bDone
+        Do
             strEdit = strEditOrig
             strBefore = SplitAtString(strEdit, "%", True, False)
             strEnvName = SplitAtString(strEdit, "%", False, False)
-            ' No % left means no name follows, and the exit below returns the text as it stands.
-            bDone = (strEnvName = "")
-            ' A % with no closing one is plain text, as in "100% sure", and ends expansion.
+            ' No % left, or a % with no closing one (plain text, as in "100% sure"), ends expansion,
+            ' and the text is returned as it stands.
             If strEnvName.IndexOf("%") = -1 Then Exit Do
 
             strAfter = SplitAtString(strEnvName, "%", False, False)
